@@ -1,7 +1,7 @@
 Option Strict Off
 Option Explicit On
 
-Imports SperryShared
+Imports ElnetoShared
 Imports System.Collections.ObjectModel
 
 Namespace RecurringEmailShared

@@ -1,7 +1,7 @@
 Option Strict Off
 Option Explicit On
 
-Imports SperryShared
+Imports ElnetoShared
 
 
 Namespace RecurringEmailShared
@@ -39,7 +39,7 @@ Namespace RecurringEmailShared
     Public Const m_responseYes As Integer = 1
     Public Const m_responseNo As Integer = 2
 
-    Public m_engine As SperryInterfaceEngine.IEngineAPI
+    Public m_engine As ElnetoInterfaceEngine.IEngineAPI
 
     ''' <summary>
     ''' Ampersands are replaced first so the "&amp;" in the "&amp;lt;" and "&amp;gt;" just produced
