@@ -46,8 +46,7 @@ Public Class ScheduledEmailTests
     Public Sub OnlyIfFileExistsWithNoFileCancelsAndDeleteAfterSendTakesTheAttachedFilesAway()
         Using state As New UserState
             Dim olApp As New Outlook.Application(Path.Combine(state.Folder, "outbox"), "me@example.com")
-            Dim template As String = state.WriteFile("report.oft", "To: bob@example.com" & vbLf & "Subject: Report" & vbLf & vbLf & "Hello")
-            Dim email As CScheduledEmail = NewEmail("Report", template, Now)
+            Dim email As CScheduledEmail = NewEmail("Report", state.WriteTemplate("Report"), Now)
             email.SendTheseFiles = New Collection(Of String) From {Path.Combine(state.Folder, "missing.txt")}
             email.OnlySendIfFileExists = True
 
@@ -73,7 +72,7 @@ Public Class ScheduledEmailTests
     Public Sub DisplayBeforeSendingSendsOnlyWhenTheUserSaysYes(ByVal answer As DialogResult, ByVal sent As Boolean)
         Using state As New UserState, answerer As New DialogAnswerer(answer)
             Dim olApp As New Outlook.Application(Path.Combine(state.Folder, "outbox"), "me@example.com")
-            Dim email As CScheduledEmail = NewEmail("Report", state.WriteFile("report.oft", "To: bob@example.com" & vbLf & "Subject: Report" & vbLf & vbLf & "Hello"), Now)
+            Dim email As CScheduledEmail = NewEmail("Report", state.WriteTemplate("Report"), Now)
             email.DisplayBeforeSending = True
 
             Assert.True(email.SendEmail(olApp))

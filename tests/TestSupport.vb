@@ -46,6 +46,13 @@ Public Class UserState
         Return fullName
     End Function
 
+    ''' <summary>
+    ''' Writes a plain template to bob@example.com with the given subject and gives its path.
+    ''' </summary>
+    Public Function WriteTemplate(ByVal subject As String) As String
+        Return WriteFile(subject & ".oft", "To: bob@example.com" & vbLf & "Subject: " & subject & vbLf & vbLf & "Hello")
+    End Function
+
     Public Sub Dispose() Implements IDisposable.Dispose
         For i As Integer = 0 To Sections.Length - 1
             If GetAllSettings(YSUtil_GetAppTitle(), Sections(i)) IsNot Nothing Then DeleteSetting(YSUtil_GetAppTitle(), Sections(i))

@@ -1,0 +1,128 @@
+Imports ElnetoInterfaceEngine
+Imports EngineHost
+Imports EngineHost.HostProgram
+Imports Outlook = Microsoft.Office.Interop.Outlook
+
+''' <summary>
+''' The module as the engine host loads it: created by its ProgId, started with the host's engine and
+''' opened on a window standing for Outlook's, whose closing shuts it down. Its first check of the
+''' schedule comes one minute after it opens.
+''' </summary>
+Public Class HostTests
+
+    Private Class HostRun
+        Implements IDisposable
+
+        Public ReadOnly Window As New Form
+        Public ReadOnly Engine As Engine
+        Public ReadOnly AddIn As IModuleAPI
+        Public ReadOnly Log As New StringWriter
+        Public ReadOnly Outbox As String
+        Private m_console As TextWriter = Console.Out
+
+        Public Sub New(ByVal state As UserState)
+            Console.SetOut(Log)
+            Outbox = Path.Combine(state.Folder, "outbox")
+            Engine = New Engine(New Outlook.Application(Outbox, "me@example.com"), Window)
+            Window.Show()
+            AddIn = StartModule(Engine)
+            OpenExplorer(AddIn, Window)
+        End Sub
+
+        Public Function SentSubjects() As IEnumerable(Of String)
+            Return Directory.GetFiles(Outbox).Select(Function(message) File.ReadAllLines(message)(2).Substring("Subject: ".Length)).OrderBy(Function(subject) subject)
+        End Function
+
+        Public Sub Dispose() Implements IDisposable.Dispose
+            If Not Window.IsDisposed Then Window.Close()
+            Console.SetOut(m_console)
+        End Sub
+
+    End Class
+
+    Private Shared Function Schedule(ByVal ParamArray emails() As CScheduledEmail) As CScheduledEmails
+        Dim result As New CScheduledEmails
+        result.Load()
+        For Each email As CScheduledEmail In emails
+            result.Add(email)
+        Next
+        result.Save()
+        Return result
+    End Function
+
+    Private Shared Function Saved() As List(Of CScheduledEmail)
+        Dim result As New CScheduledEmails
+        Assert.True(result.Load())
+        Return Emails(result)
+    End Function
+
+    <Fact>
+    Public Sub TheHostStartsTheModuleByItsProgIdAndShutsItDownWhenOutlookCloses()
+        Using state As New UserState, run As New HostRun(state)
+            Assert.Contains("FriendlyName: Schedule Recurring Email" & vbLf & "Version: 1.0.0.0" & vbLf & "Key: 25" & vbLf & "RegistryName: RecurringEmail" & vbLf & "User: " & vbLf, run.Log.ToString().Replace(vbCrLf, vbLf))
+            Assert.Equal("25", GetSetting(YSUtil_GetAppTitle(), m_section, "AddInId"))
+            run.AddIn.YSStartup(New Engine(Nothing, Nothing))
+            Assert.Same(run.Engine, m_engine)
+            Assert.Equal("noerror", run.AddIn.YSSendMessage("hello"))
+            Assert.Equal({"Schedule Emails"}, run.Window.Controls.OfType(Of Button).Select(Function(button) button.Text))
+
+            run.Window.Close()
+            Assert.Contains("RecurringEmail.Shutdown: RecurringEmail is stopping", run.Log.ToString())
+            Assert.Null(m_engine)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub TheFirstCheckSendsDueAndLateEmailsAsAnsweredAndLeavesEndedSeriesAlone()
+        Using state As New UserState
+            Dim thisMinute As Date = Now.AddSeconds(-Now.Second)
+            Dim due As Date = thisMinute.AddMinutes(2)
+            Dim yesterday As Date = thisMinute.AddDays(-1)
+            Dim daily As String = "Daily|" & SeriesDate(yesterday) & "|1|"
+            Dim ended As String = "Daily|" & SeriesDate(yesterday.AddDays(-2)) & "|1|" & SeriesDate(yesterday)
+            Schedule(NewEmail("Due", state.WriteTemplate("Due"), due, "Weekly|" & SeriesDate(due) & "|1|"),
+                     NewEmail("Late answered No", state.WriteTemplate("Late answered No"), yesterday, daily),
+                     NewEmail("Late answered Yes", state.WriteTemplate("Late answered Yes"), yesterday, daily),
+                     NewEmail("Late sent unasked", state.WriteTemplate("Late sent unasked"), yesterday, daily),
+                     NewEmail("Random", state.WriteTemplate("Random"), due, "Random|" & SeriesDate(due) & "|" & SeriesDate(due.AddDays(1))),
+                     NewEmail("Ended", state.WriteTemplate("Ended"), yesterday.AddDays(-2), ended, CStr(yesterday)))
+            ' The first late email's prompt is answered No; the second's Yes, with "do not prompt
+            ' anymore" ticked, so the third goes out unasked.
+            Dim prompts As Integer = 0
+            Using answerer As New DialogAnswerer(
+                    Sub(dialog)
+                        Dim prompt As frmYesNoPrompt = CType(dialog, frmYesNoPrompt)
+                        prompts += 1
+                        prompt.chkApplyChangeToAllFutureEmail.Checked = (prompts = 2)
+                        If prompts = 1 Then prompt.cmdNo.PerformClick() Else prompt.cmdYes.PerformClick()
+                    End Sub), run As New HostRun(state)
+                PumpUntil(Function() Directory.Exists(run.Outbox) AndAlso Directory.GetFiles(run.Outbox).Length = 4, 90)
+
+                Assert.Equal(2, prompts)
+                Assert.Equal({"Due", "Late answered Yes", "Late sent unasked", "Random"}, run.SentSubjects())
+                Dim emails As List(Of CScheduledEmail) = Saved()
+                Assert.DoesNotContain("", emails.Take(5).Select(Function(email) email.LastSentDate))
+                Assert.Equal({False, True, False, False, False, False}, emails.Select(Function(email) email.CancelledLastSend))
+                Assert.Equal("Random|" & SeriesDate(due.AddDays(1)), emails(4).SeriesInfo)
+                Assert.Equal(New String() {CStr(yesterday), ended}, {emails(5).LastSentDate, emails(5).SeriesInfo})
+                Assert.Equal({"True", "Always"}, {GetSetting(YSUtil_GetAppTitle(), m_section, "DoNotPrompt"), GetSetting(YSUtil_GetAppTitle(), m_section, "LateEmailSendOptions")})
+            End Using
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub WithTheTimerDisabledTheCheckSendsNothing()
+        Using state As New UserState
+            SaveSetting(YSUtil_GetAppTitle(), m_section, "TimerEnabled", "False")
+            Schedule(NewEmail("Due", state.WriteTemplate("Due"), Now.AddSeconds(-Now.Second).AddMinutes(2)))
+            Using run As New HostRun(state)
+                PumpUntil(Function() run.Log.ToString().Contains("Timer is not enabled"), 90)
+
+                Assert.Contains("RecurringEmail.Timer.Tick: Timer is not enabled", run.Log.ToString())
+                Assert.Empty(run.SentSubjects())
+                Assert.True(String.IsNullOrEmpty(Saved()(0).LastSentDate))
+            End Using
+        End Using
+    End Sub
+
+End Class
