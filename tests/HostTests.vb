@@ -125,4 +125,29 @@ Public Class HostTests
         End Using
     End Sub
 
+    <Fact>
+    Public Sub ASendRefusedByAnOpenDialogIsRetriedOnceTheDialogIsClosedAndSentOnce()
+        Using state As New UserState
+            SaveSetting(YSUtil_GetAppTitle(), m_section, "RetryWaitTime", "2000")
+            Schedule(NewEmail("Due", state.WriteTemplate("Due"), Now.AddSeconds(-Now.Second).AddMinutes(2)))
+            Using run As New HostRun(state)
+                ' A dialog a person left open in Outlook, closed once the module's check has come.
+                Dim closer As New System.Windows.Forms.Timer With {.Interval = 200}
+                AddHandler closer.Tick, Sub()
+                                            If Not run.Log.ToString().Contains("NextOccurrence") Then Return
+                                            closer.Stop()
+                                            Application.OpenForms.Cast(Of Form).Single(Function(dialog) dialog.Modal).DialogResult = DialogResult.OK
+                                        End Sub
+                closer.Start()
+                MsgBox("Send/Receive is set up to run every 5 minutes.", MsgBoxStyle.OkOnly, "Outlook")
+                Assert.Empty(run.SentSubjects())
+
+                PumpUntil(Function() False, 9)
+                Assert.Equal({"Due"}, run.SentSubjects())
+                Assert.NotEqual("", Saved()(0).LastSentDate)
+                Assert.False(Saved()(0).CancelledLastSend)
+            End Using
+        End Using
+    End Sub
+
 End Class

@@ -65,6 +65,7 @@ ErrorHandler:
             Else
                 WriteToLog("RetryTimer.Tick", "Try " & m_scheduledEmail.Retries & _
                                 " failed to send, giving up")
+                m_retryTimer.StopTimer()
                 ' Set before saving so the stored entry records the cancel.
                 m_scheduledEmail.CancelledLastSend = True
                 SaveScheduledEmails(m_scheduledEmail)
@@ -72,6 +73,7 @@ ErrorHandler:
                 m_scheduledEmail = Nothing
             End If
         Else
+            m_retryTimer.StopTimer()
             SaveScheduledEmails(m_scheduledEmail)
         End If
 
