@@ -40,15 +40,14 @@ Public Class HostTests
 
     End Class
 
-    Private Shared Function Schedule(ByVal ParamArray emails() As CScheduledEmail) As CScheduledEmails
+    Private Shared Sub Schedule(ByVal ParamArray emails() As CScheduledEmail)
         Dim result As New CScheduledEmails
         result.Load()
         For Each email As CScheduledEmail In emails
             result.Add(email)
         Next
         result.Save()
-        Return result
-    End Function
+    End Sub
 
     Private Shared Function Saved() As List(Of CScheduledEmail)
         Dim result As New CScheduledEmails
