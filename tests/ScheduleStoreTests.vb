@@ -27,11 +27,29 @@ Public Class ScheduleStoreTests
                          New Object() {copy.Name, copy.TemplateFilePath, copy.FirstSendDate, copy.LastSentDate, copy.CancelledLastSend, copy.SeriesInfo, copy.SendThisFolder, copy.DisplayBeforeSending, copy.OnlySendIfFileExists, copy.DeleteFilesAfterSend, copy.SendUsingAccount})
             Assert.Equal(New String() {"/data/a&b.xls", "/data/c.pdf"}, copy.SendTheseFiles)
 
-            Assert.True(loaded.Remove(copy.ID))
+            ' Saving keeps the IDs that Load gave, so the second entry's ID still finds it.
+            Dim secondId As Integer = loaded.Item(1).ID
+            loaded.Save()
+            Assert.True(loaded.Remove(secondId))
             loaded.Save()
             Dim afterRemove As New CScheduledEmails
             afterRemove.Load()
-            Assert.Equal({"Second"}, Emails(afterRemove).Select(Function(e) e.Name))
+            Assert.Equal({email.Name}, Emails(afterRemove).Select(Function(e) e.Name))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub AMissingTemplateIsFoundBesideTheScheduleFile()
+        Using state As New UserState
+            Dim beside As String = state.WriteTemplate("t")
+            Dim schedule As New CScheduledEmails
+            schedule.Load()
+            schedule.Add(NewEmail("Report", "/nowhere/t.oft", #3/1/2027 9:30:00 AM#))
+            schedule.Save()
+
+            Dim loaded As New CScheduledEmails
+            loaded.Load()
+            Assert.Equal(beside, loaded.Item(0).TemplateFilePath)
         End Using
     End Sub
 

@@ -95,7 +95,7 @@ Namespace RecurringEmailShared
           Dim reader As System.IO.StreamReader
           reader = New System.IO.StreamReader(XMLfullPath)
           xmlContent = reader.ReadToEnd()
-          returnValue = ReadSettingsFromXML(xmlContent, XMLfullPath)
+          returnValue = ReadSettingsFromXML(xmlContent, System.IO.Path.GetDirectoryName(XMLfullPath))
           WriteToLog("LoadXMLFile", "Read settings successfully: " & returnValue)
           reader.Close()
           reader.Dispose()
@@ -237,8 +237,8 @@ wrapItUp:
 
       For i = 0 To m_scheduledEmails.Count - 1
         scheduledEmail = m_scheduledEmails.Item(i)
-        ' IDs are renumbered by position from 0 before serializing, so they shift after a removal.
-        scheduledEmail.ID = i
+        ' IDs are renumbered by position from 1, as Load numbers them, so they shift after a removal.
+        scheduledEmail.ID = i + 1
         xmlNested = xmlNested & scheduledEmail.ToXML()
       Next
 
