@@ -66,6 +66,23 @@ Public Class ScheduledEmailTests
         End Using
     End Sub
 
+    <Fact>
+    Public Sub AfterARetryHasSentOneEmailTheRetryTakesTheNextWithoutAWarning()
+        Using state As New UserState, answerer As New DialogAnswerer(DialogResult.OK)
+            SaveSetting(YSUtil_GetAppTitle(), m_section, "RetryWaitTime", "1000")
+            Dim outbox As String = Path.Combine(state.Folder, "outbox")
+            Dim retry As New CRetryEmail With {.olApp = New Outlook.Application(outbox, "me@example.com")}
+            For Each name As String In {"First", "Second"}
+                retry.ScheduledEmail = NewEmail(name, state.WriteTemplate(name), Now)
+                Assert.True(retry.SetTimer())
+                PumpUntil(Function() Directory.Exists(outbox) AndAlso Directory.GetFiles(outbox).Any(Function(message) File.ReadAllText(message).Contains("Subject: " & name)), 10)
+            Next
+
+            Assert.Empty(answerer.Answered)
+            Assert.Equal(2, Directory.GetFiles(outbox).Length)
+        End Using
+    End Sub
+
     <Theory>
     <InlineData(DialogResult.Yes, True)>
     <InlineData(DialogResult.No, False)>

@@ -75,6 +75,7 @@ ErrorHandler:
         Else
             m_retryTimer.StopTimer()
             SaveScheduledEmails(m_scheduledEmail)
+            m_scheduledEmail = Nothing
         End If
 
         Exit Sub
