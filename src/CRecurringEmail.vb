@@ -217,9 +217,8 @@ L0:
                 Dim TrailingTimeWindow, LeadingTimeWindow As Date
 
                 TrailingTimeWindow = Now()
-                ' This subtracts only the seconds part of now to set the window start, e.g.
-                ' 10:07:42 gives 10:07:00.
-                TrailingTimeWindow = TrailingTimeWindow.AddSeconds(-TrailingTimeWindow.Second)
+                ' The window starts at the whole minute of now, e.g. 10:07:42.315 gives 10:07:00.
+                TrailingTimeWindow = TrailingTimeWindow.AddTicks(-(TrailingTimeWindow.Ticks Mod TimeSpan.TicksPerMinute))
 
                 ' The window is [start, start + interval). With interval 5 and start 10:07 it
                 ' covers 10:07 to just before 10:12. The timer period equals the window length, so
@@ -265,7 +264,7 @@ L0:
                         ' or if its first send date has passed and it has never been sent. The
                         ' user or the saved settings decide whether it still goes out.
                         If (datNextOccurrence < TrailingTimeWindow) Or ((CDate(scheduledEmail.FirstSendDate) < TrailingTimeWindow) And (scheduledEmail.LastSentDate = "")) Then
-                            needToSave = Ask(scheduledEmail, datNextOccurrence)
+                            If Ask(scheduledEmail, datNextOccurrence) Then needToSave = True
                         ElseIf (datNextOccurrence >= TrailingTimeWindow) And (datNextOccurrence < LeadingTimeWindow) Then
                             Dim rec1 As RecurrenceInfo
                             Dim oldSeriesInfo As String
@@ -311,7 +310,7 @@ L0:
                                     End If
                                 End If
 
-                                WriteToLog("Timer.Tick", "ScheduledEmail.LastSentDate: " & scheduledEmail.LastSentDate.ToString)
+                                WriteToLog("Timer.Tick", "ScheduledEmail.LastSentDate: " & scheduledEmail.LastSentDate)
                             Else
                                 ' A failed send is handed to the retry object only when the email
                                 ' allows retries. Otherwise it is left for the next pass.

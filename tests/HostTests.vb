@@ -74,36 +74,52 @@ Public Class HostTests
     <Fact>
     Public Sub TheFirstCheckSendsDueAndLateEmailsAsAnsweredAndLeavesEndedSeriesAlone()
         Using state As New UserState
+            ' The check comes a minute after the start, in the next minute.
+            PumpUntil(Function() Now.Second < 50, 11)
             Dim thisMinute As Date = Now.AddSeconds(-Now.Second)
+            Dim checkMinute As Date = thisMinute.AddMinutes(1)
             Dim due As Date = thisMinute.AddMinutes(2)
             Dim yesterday As Date = thisMinute.AddDays(-1)
             Dim daily As String = "Daily|" & SeriesDate(yesterday) & "|1|"
             Dim ended As String = "Daily|" & SeriesDate(yesterday.AddDays(-2)) & "|1|" & SeriesDate(yesterday)
-            Schedule(NewEmail("Due", state.WriteTemplate("Due"), due, "Weekly|" & SeriesDate(due) & "|1|"),
+            Dim onlyIfFiles As CScheduledEmail = NewEmail("Only if files exist", state.WriteTemplate("Only if files exist"), due)
+            onlyIfFiles.OnlySendIfFileExists = True
+            onlyIfFiles.SendTheseFiles = New System.Collections.ObjectModel.Collection(Of String) From {Path.Combine(state.Folder, "missing.txt")}
+            Schedule(NewEmail("On time", state.WriteTemplate("On time"), checkMinute, "Daily|" & SeriesDate(checkMinute) & "|1|"),
+                     NewEmail("Due", state.WriteTemplate("Due"), due, "Weekly|" & SeriesDate(due) & "|1|"),
+                     onlyIfFiles,
                      NewEmail("Late answered No", state.WriteTemplate("Late answered No"), yesterday, daily),
                      NewEmail("Late answered Yes", state.WriteTemplate("Late answered Yes"), yesterday, daily),
                      NewEmail("Late sent unasked", state.WriteTemplate("Late sent unasked"), yesterday, daily),
                      NewEmail("Random", state.WriteTemplate("Random"), due, "Random|" & SeriesDate(due) & "|" & SeriesDate(due.AddDays(1))),
-                     NewEmail("Ended", state.WriteTemplate("Ended"), yesterday.AddDays(-2), ended, CStr(yesterday)))
+                     NewEmail("Ended", state.WriteTemplate("Ended"), yesterday.AddDays(-2), ended, CStr(yesterday)),
+                     NewEmail("Late without template", Path.Combine(state.Folder, "missing.oft"), yesterday, daily))
             ' The first late email's prompt is answered No; the second's Yes, with "do not prompt
-            ' anymore" ticked, so the third goes out unasked.
+            ' anymore" ticked, so the others go out unasked. Error boxes are answered OK.
             Dim prompts As Integer = 0
+            Dim boxes As New List(Of String)
             Using answerer As New DialogAnswerer(
                     Sub(dialog)
-                        Dim prompt As frmYesNoPrompt = CType(dialog, frmYesNoPrompt)
+                        Dim prompt As frmYesNoPrompt = TryCast(dialog, frmYesNoPrompt)
+                        If prompt Is Nothing Then
+                            boxes.Add(dialog.Text)
+                            dialog.DialogResult = DialogResult.OK
+                            Return
+                        End If
                         prompts += 1
                         prompt.chkApplyChangeToAllFutureEmail.Checked = (prompts = 2)
                         If prompts = 1 Then prompt.cmdNo.PerformClick() Else prompt.cmdYes.PerformClick()
                     End Sub), run As New HostRun(state)
-                PumpUntil(Function() Directory.Exists(run.Outbox) AndAlso Directory.GetFiles(run.Outbox).Length = 4, 90)
+                PumpUntil(Function() boxes.Any(), 90)
 
                 Assert.Equal(2, prompts)
-                Assert.Equal({"Due", "Late answered Yes", "Late sent unasked", "Random"}, run.SentSubjects())
+                Assert.Equal({"RecurringEmail.SendEmail"}, boxes)
+                Assert.Equal({"Due", "Late answered Yes", "Late sent unasked", "On time", "Random"}, run.SentSubjects())
                 Dim emails As List(Of CScheduledEmail) = Saved()
-                Assert.DoesNotContain("", emails.Take(5).Select(Function(email) email.LastSentDate))
-                Assert.Equal({False, True, False, False, False, False}, emails.Select(Function(email) email.CancelledLastSend))
-                Assert.Equal("Random|" & SeriesDate(due.AddDays(1)), emails(4).SeriesInfo)
-                Assert.Equal(New String() {CStr(yesterday), ended}, {emails(5).LastSentDate, emails(5).SeriesInfo})
+                Assert.Equal({True, True, False, True, True, True, True, True, False}, emails.Select(Function(email) Not String.IsNullOrEmpty(email.LastSentDate)))
+                Assert.Equal({False, False, True, True, False, False, False, False, False}, emails.Select(Function(email) email.CancelledLastSend))
+                Assert.Equal("Random|" & SeriesDate(due.AddDays(1)), emails(6).SeriesInfo)
+                Assert.Equal(New String() {CStr(yesterday), ended}, {emails(7).LastSentDate, emails(7).SeriesInfo})
                 Assert.Equal({"True", "Always"}, {GetSetting(YSUtil_GetAppTitle(), m_section, "DoNotPrompt"), GetSetting(YSUtil_GetAppTitle(), m_section, "LateEmailSendOptions")})
             End Using
         End Using

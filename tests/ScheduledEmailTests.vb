@@ -8,6 +8,10 @@ Public Class ScheduledEmailTests
         Using state As New UserState
             Dim ahead As Date = Today.AddDays(3).AddHours(9)
             Assert.Equal(CStr(ahead), NewEmail("Ahead", "", ahead, "Daily|" & SeriesDate(ahead) & "|1|").GetNextOccurrenceDate(5))
+            ' A never-sent email set for the current minute is still due in that minute.
+            PumpUntil(Function() Now.Second < 55, 6)
+            Dim thisMinute As Date = Now.AddSeconds(-Now.Second)
+            Assert.Equal(CStr(thisMinute), NewEmail("This minute", "", thisMinute, "Daily|" & SeriesDate(thisMinute) & "|1|").GetNextOccurrenceDate(5))
 
             Dim start As Date = Today.AddDays(-10).AddHours(9)
             Dim daily As CScheduledEmail = NewEmail("Daily", "", start, "Daily|" & SeriesDate(start) & "|2|", CStr(start.AddDays(4)))

@@ -227,7 +227,7 @@ Public Class CScheduledEmail
                 'passed, get the next occurrence from the series instead.
                 todayDate = DateAndTime.Now
                 'Allow same minute resend
-                todayDate = todayDate.AddSeconds(-todayDate.Second)
+                todayDate = todayDate.AddTicks(-(todayDate.Ticks Mod TimeSpan.TicksPerMinute))
                 If nextDateDate < todayDate Then
                     'Get the next date based on the original
                     nextDateString = RecurrenceGenerator.RecurrenceHelper.GetNextDateIfNotExpired(nextDateDate, m_seriesInfo)
