@@ -47,7 +47,7 @@ Public Class ScheduledEmailTests
     End Sub
 
     <Fact>
-    Public Sub OnlyIfFileExistsWithNoFileCancelsAndDeleteAfterSendTakesTheAttachedFilesAway()
+    Public Sub OnlyIfFileExistsWithNoFileCancelsAndDeleteAfterSendTakesOnlySentFilesAway()
         Using state As New UserState
             Dim olApp As New Outlook.Application(Path.Combine(state.Folder, "outbox"), "me@example.com")
             Dim email As CScheduledEmail = NewEmail("Report", state.WriteTemplate("Report"), Now)
@@ -67,6 +67,15 @@ Public Class ScheduledEmailTests
             Assert.True(File.Exists(Path.Combine(state.Folder, "outbox", "Message1.txt")))
             Assert.False(File.Exists(attached))
             Assert.True(File.Exists(Path.Combine(state.Folder, "share", "Trash", "files", "a.txt")))
+
+            ' A send that Outlook refuses is no send, and its files stay.
+            Directory.Delete(Path.Combine(state.Folder, "outbox"), True)
+            Dim kept As String = state.WriteFile("b.txt", "b")
+            email.SendTheseFiles.Add(kept)
+            Using answerer As New DialogAnswerer(DialogResult.OK)
+                Assert.False(email.SendEmail(olApp))
+            End Using
+            Assert.True(File.Exists(kept))
         End Using
     End Sub
 
@@ -90,16 +99,20 @@ Public Class ScheduledEmailTests
     <Theory>
     <InlineData(DialogResult.Yes, True)>
     <InlineData(DialogResult.No, False)>
-    Public Sub DisplayBeforeSendingSendsOnlyWhenTheUserSaysYes(ByVal answer As DialogResult, ByVal sent As Boolean)
+    Public Sub DisplayBeforeSendingSendsAndDeletesTheFilesOnlyWhenTheUserSaysYes(ByVal answer As DialogResult, ByVal sent As Boolean)
         Using state As New UserState, answerer As New DialogAnswerer(answer)
             Dim olApp As New Outlook.Application(Path.Combine(state.Folder, "outbox"), "me@example.com")
             Dim email As CScheduledEmail = NewEmail("Report", state.WriteTemplate("Report"), Now)
             email.DisplayBeforeSending = True
+            Dim attached As String = state.WriteFile("a.txt", "a")
+            email.SendTheseFiles = New Collection(Of String) From {attached}
+            email.DeleteFilesAfterSend = True
 
             Assert.True(email.SendEmail(olApp))
 
             Assert.Equal({"Send?"}, answerer.Answered.Select(Function(dialog) dialog.Text))
             Assert.Equal(sent, File.Exists(Path.Combine(state.Folder, "outbox", "Message1.txt")))
+            Assert.Equal(sent, Not File.Exists(attached))
         End Using
     End Sub
 

@@ -46,6 +46,11 @@ Public Class CScheduledEmail
     ''' SendEmail sets this to True and only the timer tick clears it.
     ''' </summary>
     Public m_WaitForSendEmail As Boolean
+    ''' <summary>
+    ''' The error the timer tick met while sending, or Nothing. SendEmail raises it once the tick is
+    ''' done, so a failed send is not counted as sent.
+    ''' </summary>
+    Private m_SendEmailError As Exception
 
     Public Property ID() As Integer
         Get
@@ -243,7 +248,7 @@ Public Class CScheduledEmail
 
 ' Only reached on error. The message box is shown and "Series Ended" is returned.
 ErrorHandler:
-        YSUtil_MsgBox("Error occurred.  Reason: " & Err().Description, MsgBoxResult.Ok, "RecurringEmail.CScheduledEmail.GetNextOccurrenceDate")
+        YSUtil_MsgBox("Error occurred.  Reason: " & Err().Description, MsgBoxStyle.OkOnly, "RecurringEmail.CScheduledEmail.GetNextOccurrenceDate")
         Return result
     End Function
 
@@ -406,6 +411,7 @@ ErrorHandler:
                         Application.DoEvents()
                         System.Threading.Thread.Sleep(10)
                     Loop
+                    If Not m_SendEmailError Is Nothing Then Throw m_SendEmailError
                     WriteToLog("ShowFirstMessage", "User shown first email and selected to begin campaign")
                 Else
                     'Do NOT send this email.
@@ -413,6 +419,8 @@ ErrorHandler:
                     WriteToLog("ShowFirstMessage", "User shown first email and selected to cancel")
                     insp.Close(Microsoft.Office.Interop.Outlook.OlInspectorClose.olDiscard)
                     YSUtil_DestroyComObject(insp)
+                    ' Nothing was sent, so none of the attached files is deleted below.
+                    filesAddedAsAttachments.Clear()
                 End If
                 lastLineNumber = 30
                 insp = Nothing
@@ -437,6 +445,7 @@ ErrorHandler:
                     Application.DoEvents()
                     System.Threading.Thread.Sleep(10)
                 Loop
+                If Not m_SendEmailError Is Nothing Then Throw m_SendEmailError
                 lastLineNumber = 38
                 WriteToLog("SendEmail", "Sent email")
 
@@ -465,7 +474,7 @@ ErrorHandler:
         lastLineNumber = 36
         If m_deleteFilesAfterSend Then
             ' Only files that were actually attached are deleted. The list is empty when the send
-            ' was cancelled for lack of files, but it is filled after a declined preview.
+            ' was cancelled for lack of files or the preview was declined.
             For i = 0 To filesAddedAsAttachments.Count - 1
                 WriteToLog("RefreshTimer.SendEmail", "Deleting to recycle bin: " & filesAddedAsAttachments.Item(i))
                 Call YSUtil_DeleteToRecycleBin(filesAddedAsAttachments.Item(i))
@@ -523,6 +532,7 @@ ErrorHandler:
             strSave = objInspector.CurrentItem.HtmlBody
             objInspector.CurrentItem.HtmlBody = strSave
             objInspector.Close(Microsoft.Office.Interop.Outlook.OlInspectorClose.olDiscard)
+            YSUtil_DestroyComObject(objInspector)
         Catch ex As Exception
             YSUtil_MsgBox("Error Update HTML: " & ex.Message, MsgBoxStyle.OkOnly, "RecurringEmail.UpdateHTMLBody")
             YSUtil_DestroyComObject(objInspector)
@@ -585,7 +595,7 @@ ErrorHandler:
 
 ' On error the message is shown and the function returns Nothing.
 ErrorHandler:
-        YSUtil_MsgBox("Error occurred.  Reason: " & Err().Description, MsgBoxResult.Ok, "RecurringEmail.CScheduledEmail.ToXML")
+        YSUtil_MsgBox("Error occurred.  Reason: " & Err().Description, MsgBoxStyle.OkOnly, "RecurringEmail.CScheduledEmail.ToXML")
     End Function
 
 
@@ -598,13 +608,14 @@ ErrorHandler:
 
             ' Stopping first makes each StartTimer call produce only one send.
             m_SendEmailTimer.StopTimer()
+            m_SendEmailError = Nothing
 
             Try
                 'TEMP FOR DIAGNOSTICS ONLY
                 theBody = m_SendEmailItem.Body
                 theHtmlBody = m_SendEmailItem.HtmlBody
             Catch ex As Exception
-                YSUtil_MsgBox("Error occurred.  Reason: " & ex.Message, MsgBoxResult.Ok, "RecurringEmail.SendEmailTimer")
+                YSUtil_MsgBox("Error occurred.  Reason: " & ex.Message, MsgBoxStyle.OkOnly, "RecurringEmail.SendEmailTimer")
             End Try
 
             m_SendEmailItem.Send()
@@ -615,8 +626,9 @@ ErrorHandler:
             m_SendEmailItem = Nothing
         Catch ex As Exception
             m_SendEmailItem = Nothing
+            m_SendEmailError = ex
             m_WaitForSendEmail = False
-            YSUtil_MsgBox("Error occurred.  Reason: " & ex.Message, MsgBoxResult.Ok, "RecurringEmail.SendEmailTimer")
+            YSUtil_MsgBox("Error occurred.  Reason: " & ex.Message, MsgBoxStyle.OkOnly, "RecurringEmail.SendEmailTimer")
         End Try
     End Sub
 
