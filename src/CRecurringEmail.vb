@@ -107,8 +107,9 @@ L0:
         On Error GoTo L0
 
         ' The button is added and the timer started when an explorer opens. The first tick fires
-        ' one minute later.
+        ' one minute later. The timer of an explorer opened before is stopped first.
         m_engine.YSAddButtonExplorer(Me, m_explorerButtonId, 896, m_buttonName, False, explorer, "", "")
+        If Not m_timer Is Nothing Then m_timer.StopTimer()
         m_timer = New COutlookTimer()
         m_timer.CallerSection = "RecurringEmail"
         m_timer.CallerFriendlyName = "Schedule Recurring Email"
@@ -342,6 +343,8 @@ L0:
         Exit Sub
 L1:
         YSUtil_MsgBox("Error occurred.  Reason: " & Err.Description, vbOK, "RecurringEmail.Timer.Tick")
+        ' What this pass already sent or answered is saved, so it is not sent again.
+        If needToSave Then scheduledEmails.Save()
         m_timer.StartTimer()
     End Sub
 

@@ -85,6 +85,8 @@ Public Class HostTests
             Dim onlyIfFiles As CScheduledEmail = NewEmail("Only if files exist", state.WriteTemplate("Only if files exist"), due)
             onlyIfFiles.OnlySendIfFileExists = True
             onlyIfFiles.SendTheseFiles = New System.Collections.ObjectModel.Collection(Of String) From {Path.Combine(state.Folder, "missing.txt")}
+            Dim noFirstDate As CScheduledEmail = NewEmail("No first send date", state.WriteTemplate("No first send date"), yesterday, daily, CStr(yesterday))
+            noFirstDate.FirstSendDate = ""
             Schedule(NewEmail("On time", state.WriteTemplate("On time"), checkMinute, "Daily|" & SeriesDate(checkMinute) & "|1|"),
                      NewEmail("Due", state.WriteTemplate("Due"), due, "Weekly|" & SeriesDate(due) & "|1|"),
                      onlyIfFiles,
@@ -93,9 +95,11 @@ Public Class HostTests
                      NewEmail("Late sent unasked", state.WriteTemplate("Late sent unasked"), yesterday, daily),
                      NewEmail("Random", state.WriteTemplate("Random"), due, "Random|" & SeriesDate(due) & "|" & SeriesDate(due.AddDays(1))),
                      NewEmail("Ended", state.WriteTemplate("Ended"), yesterday.AddDays(-2), ended, CStr(yesterday)),
-                     NewEmail("Late without template", Path.Combine(state.Folder, "missing.oft"), yesterday, daily))
+                     NewEmail("Late without template", Path.Combine(state.Folder, "missing.oft"), yesterday, daily),
+                     noFirstDate)
             ' The first late email's prompt is answered No; the second's Yes, with "do not prompt
-            ' anymore" ticked, so the others go out unasked. Error boxes are answered OK.
+            ' anymore" ticked, so the others go out unasked. Error boxes are answered OK. The last
+            ' email, with no first send date, ends the pass in an error: what it did is saved.
             Dim prompts As Integer = 0
             Dim boxes As New List(Of String)
             Using answerer As New DialogAnswerer(
@@ -110,14 +114,14 @@ Public Class HostTests
                         prompt.chkApplyChangeToAllFutureEmail.Checked = (prompts = 2)
                         If prompts = 1 Then prompt.cmdNo.PerformClick() Else prompt.cmdYes.PerformClick()
                     End Sub), run As New HostRun(state)
-                PumpUntil(Function() boxes.Any(), 90)
+                PumpUntil(Function() boxes.Count = 2, 90)
 
                 Assert.Equal(2, prompts)
-                Assert.Equal({"RecurringEmail.SendEmail"}, boxes)
+                Assert.Equal({"RecurringEmail.SendEmail", "RecurringEmail.Timer.Tick"}, boxes)
                 Assert.Equal({"Due", "Late answered Yes", "Late sent unasked", "On time", "Random"}, run.SentSubjects())
                 Dim emails As List(Of CScheduledEmail) = Saved()
-                Assert.Equal({True, True, False, True, True, True, True, True, False}, emails.Select(Function(email) Not String.IsNullOrEmpty(email.LastSentDate)))
-                Assert.Equal({False, False, True, True, False, False, False, False, False}, emails.Select(Function(email) email.CancelledLastSend))
+                Assert.Equal({True, True, False, True, True, True, True, True, False, True}, emails.Select(Function(email) Not String.IsNullOrEmpty(email.LastSentDate)))
+                Assert.Equal({False, False, True, True, False, False, False, False, False, False}, emails.Select(Function(email) email.CancelledLastSend))
                 Assert.Equal("Random|" & SeriesDate(due.AddDays(1)), emails(6).SeriesInfo)
                 Assert.Equal(New String() {CStr(yesterday), ended}, {emails(7).LastSentDate, emails(7).SeriesInfo})
                 Assert.Equal({"True", "Always"}, {GetSetting(YSUtil_GetAppTitle(), m_section, "DoNotPrompt"), GetSetting(YSUtil_GetAppTitle(), m_section, "LateEmailSendOptions")})
