@@ -34,6 +34,7 @@ Namespace RecurringEmailShared
     Public Function Add(ByVal scheduledEmail As CScheduledEmail) As Boolean
 
       m_scheduledEmails.Add(scheduledEmail)
+      Return True
 
     End Function
 

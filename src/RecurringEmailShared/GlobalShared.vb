@@ -57,13 +57,14 @@ Namespace RecurringEmailShared
 
     ''' <summary>
     ''' This reverses the three entities XMLEncode produces. Other entities are left as they are.
+    ''' Ampersands come last, so "&amp;amp;lt;", the encoding of a literal "&amp;lt;", gives that back.
     ''' </summary>
     Public Function XMLDecode(ByVal expression As String) As String
 
       Dim result As String = expression
-      result = Replace(result, "&amp;", "&")
       result = Replace(result, "&lt;", "<")
       result = Replace(result, "&gt;", ">")
+      result = Replace(result, "&amp;", "&")
       Return result
 
     End Function
