@@ -17,7 +17,7 @@ Imports ElnetoShared.CScheduleAlarmsCache
 ''' <summary>
 ''' Schedules and sends the emails described by calendar entries. Only one timer is live at a time.
 ''' Each tick stops it, and only SetApplicationTimer starts it again, either for the next entry's
-''' start time or for a five-minute retry.
+''' start time or five minutes on, for a retry or after an error.
 ''' </summary>
 Module RefreshTimer
 
@@ -73,8 +73,8 @@ Module RefreshTimer
 
     ''' <summary>
     ''' refreshFrequency is in milliseconds and must be above zero, as System.Timers.Timer requires.
-    ''' Each call replaces the previous timer with a new one, and WithEvents moves the Elapsed
-    ''' handler to it. Always returns True.
+    ''' Each call disposes the previous timer and replaces it with a new one, and WithEvents moves
+    ''' the Elapsed handler to it. Always returns True.
     ''' </summary>
     Public Function SetApplicationTimer(ByRef refreshFrequency As Integer) As Boolean
         
@@ -84,6 +84,7 @@ Module RefreshTimer
         Call WriteToLog("RefreshTimer.StartTimer", "Timer starting...")
         
         'set up timer
+        If Not m_timer Is Nothing Then m_timer.Dispose()
         m_timer = New System.Timers.Timer()
 
         'set the refresh frequency
@@ -138,9 +139,9 @@ Module RefreshTimer
                 'retry the email that could not be sent earlier
                 Call WriteToLog("RefreshTimer.TimerOccurred", "Retrying deferred email")
                 ' The retry passes False for files-exist and delete-after-send, whatever the first
-                ' attempt used. SendEmail sets m_retryCount back to 0 on success or after the last
-                ' retry. Only then is the schedule processed; otherwise the five-minute retry
-                ' timer stays in place.
+                ' attempt used. SendEmail sets m_retryCount back to 0 on success, after the last
+                ' retry or on an error that is not retried. Only then is the schedule processed;
+                ' otherwise the five-minute retry timer stays in place.
                 SendEmail(m_retryEmail, m_retryDisplayIt, m_retryFileNameList, m_retryAttachmentFolderName, False, False)
                 If m_retryCount = 0 Then
                     ProcessNextAppointment()
@@ -207,6 +208,7 @@ RefreshSettings_Error:
         Dim success As Boolean
         Dim Response As Integer
         Dim dlgResponse As frmYesNoPrompt
+        Dim retries As Integer
 
         Dim errorloc As Integer
         errorloc = 2
@@ -283,8 +285,14 @@ RefreshSettings_Error:
                         'they said yes...send anyway
                         Call WriteToLog("RefreshTimer.ProcessSchedule", "Email is late...sending anyway")
 
-                        Call SendEmailFromAppointment(nextAppt.Body)
-                        nextAppt.Body = nextAppt.Body & vbCrLf & "Status: Sent"
+                        ' Only an email that went out, or that was just left to the retry, is
+                        ' marked sent. One that failed is marked cancelled.
+                        retries = m_retryCount
+                        If SendEmailFromAppointment(nextAppt.Body) Or (retries = 0 And m_retryCount = 1) Then
+                            nextAppt.Body = nextAppt.Body & vbCrLf & "Status: Sent"
+                        Else
+                            nextAppt.Body = nextAppt.Body & vbCrLf & "Status: Cancelled"
+                        End If
                         nextAppt.Save()
 
                     Else
@@ -318,10 +326,16 @@ RefreshSettings_Error:
                         Call WriteToLog("RefreshTimer.ProcessSchedule", "Preparing to send email with Subject: " & nextAppt.Subject())
 
                         errorloc = 20
-                        Call SendEmailFromAppointment(nextAppt.Body)
+                        retries = m_retryCount
+                        success = SendEmailFromAppointment(nextAppt.Body)
                         
                         errorloc = 22
-                        nextAppt.Body = nextAppt.Body & vbCrLf & "Status: Sent"
+                        ' As above, a failed email is marked cancelled, not sent.
+                        If success Or (retries = 0 And m_retryCount = 1) Then
+                            nextAppt.Body = nextAppt.Body & vbCrLf & "Status: Sent"
+                        Else
+                            nextAppt.Body = nextAppt.Body & vbCrLf & "Status: Cancelled"
+                        End If
 
                         errorloc = 24
                         nextAppt.Save()
@@ -406,6 +420,8 @@ ProcessNextAppointment_Error:
 
         Cursor.Current = Windows.Forms.Cursors.Default
         YSUtil_MsgBox("Error occurred.  Last Line Number: " & CStr(errorloc) & ";  Reason: " & Err.Description, vbOKOnly, "RecurringEmail.ProcessNextAppointment")
+        ' The tick stopped the timer, so the schedule is checked again in five minutes.
+        SetApplicationTimer(5 * 60 * 1000)
         Exit Sub
 
     End Sub
@@ -715,12 +731,15 @@ SendEmail_Error:
 
         'clear memory
         errorloc = 24
-        ' Success clears any pending retry so the next tick processes the schedule normally.
-        m_retryCount = 0
-        m_retryEmail = Nothing
-        m_retryDisplayIt = Nothing
-        m_retryFileNameList = Nothing
-        m_retryAttachmentFolderName = ""
+        ' The retry's success clears it so the next tick processes the schedule normally. Another
+        ' email's success leaves a pending retry and its timer in place.
+        If safeEmail Is m_retryEmail Then
+            m_retryCount = 0
+            m_retryEmail = Nothing
+            m_retryDisplayIt = Nothing
+            m_retryFileNameList = Nothing
+            m_retryAttachmentFolderName = ""
+        End If
         anEmail = Nothing
         SSMAPIUtils = CreateObject("SSOutlook.SSMAPIUtils")
         SSMAPIUtils.Cleanup
@@ -765,21 +784,24 @@ SendEmail_Error:
                 SetApplicationTimer(5 * 60 * 1000)
                 m_retryCount = m_retryCount + 1
                 ' Parameters are stored only on the first failure, so later retries keep the
-                ' original item and lists.
+                ' original item and lists. Files the item already holds (the list from errorloc
+                ' 14 on, the folder from 16 on) are not stored, so the retry adds them only once.
                 If m_retryCount = 1 Then
                     'save parameters
                     m_retryEmail = Nothing
                     m_retryEmail = safeEmail
                     m_retryDisplayIt = DisplayIt
-                    m_retryFileNameList = FileNameList
-                    m_retryAttachmentFolderName = AttachmentFolderName
+                    m_retryFileNameList = IIf(errorloc < 14, FileNameList, Nothing)
+                    m_retryAttachmentFolderName = IIf(errorloc < 16, AttachmentFolderName, "")
                 End If
 
             End If
         Else
-            ' Other errors are not retried, and the caller gets False.
+            ' Other errors are not retried, and the caller gets False. A retry that fails this
+            ' way is given up, so the schedule is processed again.
             YSUtil_MsgBox("Error sending notification email: " & errDesc & "; LastLineNumber: " & CStr(errorloc), vbOKOnly, "RecurringEmail.SendEmail")
             Err.Clear()
+            If safeEmail Is m_retryEmail Then m_retryCount = 0
         End If
 
         Exit Function

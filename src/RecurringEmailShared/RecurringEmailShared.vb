@@ -415,6 +415,7 @@ Err_Handler:
         Dim lastLineNumber As Integer = 2
 
         Dim olRecurringEmailCalendar As Outlook.MAPIFolder
+        Dim olRecurringItems As Outlook.Items = Nothing
         olRecurringEmailCalendar = GetRecurringEmailCalendar()
 
         lastLineNumber = 4
@@ -424,17 +425,15 @@ Err_Handler:
                 ' expands recurring items into occurrences on a collection sorted by Start.
                 .Sort("[Start]", False)
                 .IncludeRecurrences = True
-                ' The sorted, restricted collection is cached in m_olRecurringItems.
-                ' GetNextAppointment reuses whatever is cached there until
-                ' RecurringEmailShared_clearCache or RecurringEmailShared_clear resets it, so it
-                ' may scan this restricted set rather than the whole calendar.
-                m_olRecurringItems = .Restrict("[Start] > '" & Today & "'")
+                ' The sorted, restricted collection is kept here only. GetNextAppointment's cache
+                ' in m_olRecurringItems must keep the whole calendar, overdue entries included.
+                olRecurringItems = .Restrict("[Start] > '" & Today & "'")
             End With
         End If
 
         olRecurringEmailCalendar = Nothing
         lastLineNumber = 6
-        If (m_olRecurringItems IsNot Nothing) Then
+        If (olRecurringItems IsNot Nothing) Then
             Dim olRecurPattern As Outlook.RecurrencePattern
             Occurrence = DateAdd(DateInterval.Year, 1, Now)
 
@@ -443,7 +442,7 @@ Err_Handler:
             Dim occurrences As Integer
 
             lastLineNumber = 7
-            With m_olRecurringItems
+            With olRecurringItems
                 lastLineNumber = 8
                 occurrences = 0
                 count = .Count
