@@ -66,7 +66,7 @@ Public Class CRecurringEmail
     End Property
 
     Private Function YSStartup(ByRef Engine As Object) As Integer Implements IModuleAPI.YSStartup
-        On Error GoTo L0
+        On Error GoTo ErrorHandler
 
         ' Only the first engine passed in is kept. Later startups leave the existing reference.
         If m_engine Is Nothing Then m_engine = CType(Engine, IEngineAPI)
@@ -75,7 +75,7 @@ Public Class CRecurringEmail
         SaveSetting(YSUtil_GetAppTitle, "RecurringEmail", "AddInId", CStr(m_addInId))
 
         Exit Function
-L0:
+ErrorHandler:
         YSUtil_MsgBox("Error occurred.  Reason: " & Err.Description, vbOKOnly, "RecurringEmail.Startup")
         Err.Clear()
     End Function
@@ -95,16 +95,16 @@ L0:
     End Function
 
     Private Function YSSendMessage(ByRef theMessage As String) As String Implements IModuleAPI.YSSendMessage
-        On Error GoTo L0
+        On Error GoTo ErrorHandler
         ' User sent us a message, act on it or not.
         YSSendMessage = "noerror"
         Exit Function
-L0:
+ErrorHandler:
         YSUtil_MsgBox("Error occurred.  Reason: " & Err.Description, vbOK, "RecurringEmail.SendMessage")
     End Function
 
     Private Function YSExplorerOpen(explorer As Outlook.Explorer) As Integer Implements IModuleAPI.YSExplorerOpen
-        On Error GoTo L0
+        On Error GoTo ErrorHandler
 
         ' The button is added and the timer started when an explorer opens. The first tick fires
         ' one minute later. The timer of an explorer opened before is stopped first.
@@ -122,7 +122,7 @@ L0:
         m_retryEmail.olApp = m_engine.olApp
 
         Exit Function
-L0:
+ErrorHandler:
         YSUtil_MsgBox("Error occurred.  Reason: " & Err.Description, vbOKOnly, "RecurringEmail.YSExplorerOpen")
     End Function
 
@@ -183,7 +183,7 @@ L0:
         ' late-email prompt or a slow send cannot let another tick start over the same schedule
         ' file.
         m_timer.StopTimer()
-        On Error GoTo L1
+        On Error GoTo ErrorHandler
         Dim Count As Integer
         Dim olApp As Outlook.Application
         Dim needToSave As Boolean
@@ -192,7 +192,7 @@ L0:
         Dim success As Boolean
 
         ' A missing setting defaults to enabled. A value CBool cannot parse raises an error and
-        ' goes to L1, which restarts the timer.
+        ' goes to ErrorHandler, which restarts the timer.
         If Not CBool(GetSetting(YSUtil_GetAppTitle, "RecurringEmail", "TimerEnabled", "True")) Then
             WriteToLog("Timer.Tick", "Timer is not enabled")
         Else
@@ -256,9 +256,9 @@ L0:
                     If strNextOccurrence = "Series Ended" Then
                     Else
                         ' A series whose first send date is beyond the window is skipped. The jump
-                        ' to L0 still clears the per-item variables.
+                        ' to NextEmail still clears the per-item variables.
                         If CDate(scheduledEmail.FirstSendDate) > LeadingTimeWindow Then
-                            GoTo L0
+                            GoTo NextEmail
                         End If
 
                         ' An email counts as late if its next occurrence falls before the window,
@@ -322,7 +322,7 @@ L0:
                             End If
                         End If
                     End If
-L0:
+NextEmail:
                     datNextOccurrence = Nothing
                     scheduledEmail = Nothing
                 Next Count
@@ -341,7 +341,7 @@ L0:
         olApp = Nothing
         m_timer.StartTimer()
         Exit Sub
-L1:
+ErrorHandler:
         YSUtil_MsgBox("Error occurred.  Reason: " & Err.Description, vbOK, "RecurringEmail.Timer.Tick")
         ' What this pass already sent or answered is saved, so it is not sent again.
         If needToSave Then scheduledEmails.Save()
@@ -349,7 +349,7 @@ L1:
     End Sub
 
     Private Function Ask(scheduledEmail As CScheduledEmail, theShouldSendDate As Date) As Boolean
-        On Error GoTo L0
+        On Error GoTo ErrorHandler
 
         Ask = False
         Dim msg As String
@@ -475,7 +475,7 @@ L1:
 
         m_currentlyAsking = False
         Exit Function
-L0:
+ErrorHandler:
         YSUtil_MsgBox("Error occurred.  Reason: " & Err.Description, vbOK, "RecurringEmail.Ask")
         m_currentlyAsking = False
     End Function
