@@ -113,7 +113,7 @@ ErrorHandler:
         m_timer = New COutlookTimer()
         m_timer.CallerSection = "RecurringEmail"
         m_timer.CallerFriendlyName = "Schedule Recurring Email"
-        m_timer.Interval = 60000
+        m_timer.Interval = m_oneMinuteInMilliseconds
 
         m_timer.StartTimer()
 
@@ -201,10 +201,10 @@ ErrorHandler:
             needToSave = False
 
             Dim interval As Integer
-            interval = CInt(GetSetting(YSUtil_GetAppTitle, "RecurringEmail", "TimerInterval", CStr(5)))
+            interval = CInt(GetSetting(YSUtil_GetAppTitle, "RecurringEmail", "TimerInterval", CStr(m_timerIntervalDefault)))
             ' The setting is in minutes: the default of 5 gives 300000 ms. The 60000 ms set when
             ' the explorer opens only governs the first tick.
-            m_timer.Interval = interval * 60000
+            m_timer.Interval = interval * m_oneMinuteInMilliseconds
 
             WriteToLog("Timer.Tick", "Timer.Tick occurred")
 
@@ -383,13 +383,13 @@ ErrorHandler:
             If m_applyToAll Then
                 response = m_applyToAllResponse
             Else
-                ' With DoNotPrompt set, the saved option answers instead of the user: 1 sends, 2
-                ' cancels.
+                ' With DoNotPrompt set, the saved option answers instead of the user: Always sends,
+                ' Never cancels.
                 If sendImmediately Then
                     If doWhat = LateEmailSendOptions.Always Then
-                        response = 1
+                        response = m_responseYes
                     Else
-                        response = 2
+                        response = m_responseNo
                     End If
                 Else
                     ' The default cursor is shown while the dialog is up. The wait cursor is
@@ -417,8 +417,8 @@ ErrorHandler:
                 End If
             End If
 
-            ' Only a response of 1 sends. Any other answer is handled as a cancel.
-            If response = 1 Then
+            ' Only a Yes sends. Any other answer is handled as a cancel.
+            If response = m_responseYes Then
                 WriteToLog("Ask", "Email is late...user selected to send anyway")
                 olApp = m_engine.olApp
                 Dim rec1 As RecurrenceInfo

@@ -36,13 +36,13 @@ Friend Class frmYesNoPrompt
 
     Public ReadOnly Property ResponseNo() As Integer
         Get
-            Return 2
+            Return RecurringEmailShared.GlobalShared.m_responseNo
         End Get
     End Property
 
     Public ReadOnly Property ResponseYes() As Integer
         Get
-            Return 1
+            Return RecurringEmailShared.GlobalShared.m_responseYes
         End Get
     End Property
 
