@@ -69,7 +69,7 @@ Public Class CRecurringEmail
         On Error GoTo ErrorHandler
 
         ' Only the first engine passed in is kept. Later startups leave the existing reference.
-        If m_engine Is Nothing Then m_engine = CType(Engine, IEngineAPI)
+        If m_engine Is Nothing Then m_engine = Engine
         ' The add-in id is stored under the app title in the registry so it can be read from
         ' there.
         SaveSetting(YSUtil_GetAppTitle, "RecurringEmail", "AddInId", CStr(m_addInId))
@@ -267,7 +267,6 @@ ErrorHandler:
                         If (datNextOccurrence < TrailingTimeWindow) Or ((CDate(scheduledEmail.FirstSendDate) < TrailingTimeWindow) And (scheduledEmail.LastSentDate = "")) Then
                             If Ask(scheduledEmail, datNextOccurrence) Then needToSave = True
                         ElseIf (datNextOccurrence >= TrailingTimeWindow) And (datNextOccurrence < LeadingTimeWindow) Then
-                            Dim rec1 As RecurrenceInfo
                             Dim oldSeriesInfo As String
 
                             success = scheduledEmail.SendEmail(olApp)
@@ -277,35 +276,30 @@ ErrorHandler:
 
                                 oldSeriesInfo = scheduledEmail.SeriesInfo
 
-                                rec1 = RecurrenceHelper.GetFriendlySeriesInfo(oldSeriesInfo)
-
-                                If rec1.RecurrenceType = RecurrenceType.Random Then
+                                If RecurrenceHelper.GetFriendlySeriesInfo(oldSeriesInfo).RecurrenceType = RecurrenceType.Random Then
                                     ' Remove date from random list
-                                    Dim rec2 As RecurrenceValues
+                                    Dim seriesValues As RecurrenceValues
                                     Dim cnt As Integer
-                                    Dim recDues As New List(Of String)
+                                    Dim remainingDates As New List(Of String)
                                     Dim listDate As Date
 
-                                    rec2 = RecurrenceHelper.GetRecurrenceValues(oldSeriesInfo)
+                                    seriesValues = RecurrenceHelper.GetRecurrenceValues(oldSeriesInfo)
 
-                                    For cnt = 1 To rec2.Values.Count
-                                        listDate = rec2.Values(cnt - 1)
+                                    For cnt = 1 To seriesValues.Values.Count
+                                        listDate = seriesValues.Values(cnt - 1)
 
                                         ' Dates are matched by their string form, so only the
                                         ' occurrence equal to the sent one down to ToString output
                                         ' is dropped. Every other date is kept.
-                                        If datNextOccurrence.ToString() <> listDate.ToString() Then recDues.Add(listDate.ToString())
+                                        If datNextOccurrence.ToString() <> listDate.ToString() Then remainingDates.Add(listDate.ToString())
                                     Next
 
                                     ' The remaining dates are rebuilt into a new random series
                                     ' seeded with the first of them. If none remain, the series
                                     ' info becomes empty.
-                                    If recDues.Count <> 0 Then
-                                        Dim rnd As New RandomRecurrenceSettings(CDate(recDues(0)))
-                                        Dim ra As RecurrenceValues
-
-                                        ra = rnd.GetValues(recDues.ToArray())
-                                        scheduledEmail.SeriesInfo = ra.GetSeriesInfo()
+                                    If remainingDates.Count <> 0 Then
+                                        Dim randomSettings As New RandomRecurrenceSettings(CDate(remainingDates(0)))
+                                        scheduledEmail.SeriesInfo = randomSettings.GetValues(remainingDates.ToArray()).GetSeriesInfo()
                                     Else
                                         scheduledEmail.SeriesInfo = ""
                                     End If
@@ -360,7 +354,7 @@ ErrorHandler:
 
         Dim sendImmediately As Boolean = CBool(GetSetting(YSUtil_GetAppTitle, "RecurringEmail", "DoNotPrompt", "False"))
         ' Any stored value other than "Never", including a missing one, is treated as Always.
-        Dim doWhat As LateEmailSendOptions = CType(IIf(GetSetting(YSUtil_GetAppTitle, "RecurringEmail", "LateEmailSendOptions", "Always") = "Never", LateEmailSendOptions.Never, LateEmailSendOptions.Always), LateEmailSendOptions)
+        Dim doWhat As LateEmailSendOptions = IIf(GetSetting(YSUtil_GetAppTitle, "RecurringEmail", "LateEmailSendOptions", "Always") = "Never", LateEmailSendOptions.Never, LateEmailSendOptions.Always)
 
         WriteToLog("Ask", "Currently asking: " & CStr(m_currentlyAsking))
         WriteToLog("LateEmailSendSettings", "DoNotPrompt = " & Convert.ToString(sendImmediately) & " LateEmailSendOptions = " & Convert.ToString(CInt(doWhat)))
@@ -421,7 +415,6 @@ ErrorHandler:
             If response = m_responseYes Then
                 WriteToLog("Ask", "Email is late...user selected to send anyway")
                 olApp = m_engine.olApp
-                Dim rec1 As RecurrenceInfo
                 Dim oldSeriesInfo As String
 
                 If scheduledEmail.SendEmail(olApp) Then
@@ -429,29 +422,24 @@ ErrorHandler:
 
                     oldSeriesInfo = scheduledEmail.SeriesInfo
 
-                    rec1 = RecurrenceHelper.GetFriendlySeriesInfo(oldSeriesInfo)
-
-                    If rec1.RecurrenceType = RecurrenceType.Random Then
+                    If RecurrenceHelper.GetFriendlySeriesInfo(oldSeriesInfo).RecurrenceType = RecurrenceType.Random Then
                         ' Remove date from random list
-                        Dim rec2 As RecurrenceValues
+                        Dim seriesValues As RecurrenceValues
                         Dim cnt As Integer
-                        Dim recDues As New List(Of String)
+                        Dim remainingDates As New List(Of String)
                         Dim listDate As Date
 
-                        rec2 = RecurrenceHelper.GetRecurrenceValues(oldSeriesInfo)
+                        seriesValues = RecurrenceHelper.GetRecurrenceValues(oldSeriesInfo)
 
-                        For cnt = 1 To rec2.Values.Count
-                            listDate = rec2.Values(cnt - 1)
+                        For cnt = 1 To seriesValues.Values.Count
+                            listDate = seriesValues.Values(cnt - 1)
 
-                            If theShouldSendDate.ToString() <> listDate.ToString() Then recDues.Add(listDate.ToString())
+                            If theShouldSendDate.ToString() <> listDate.ToString() Then remainingDates.Add(listDate.ToString())
                         Next
 
-                        If recDues.Count <> 0 Then
-                            Dim rnd As New RandomRecurrenceSettings(CDate(recDues(0)))
-                            Dim ra As RecurrenceValues
-
-                            ra = rnd.GetValues(recDues.ToArray())
-                            scheduledEmail.SeriesInfo = ra.GetSeriesInfo()
+                        If remainingDates.Count <> 0 Then
+                            Dim randomSettings As New RandomRecurrenceSettings(CDate(remainingDates(0)))
+                            scheduledEmail.SeriesInfo = randomSettings.GetValues(remainingDates.ToArray()).GetSeriesInfo()
                         Else
                             scheduledEmail.SeriesInfo = ""
                         End If
