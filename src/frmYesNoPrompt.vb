@@ -92,7 +92,7 @@ Friend Class frmYesNoPrompt
 
     Private Sub frmYesNoPrompt_Load(ByVal eventSender As System.Object, ByVal eventArgs As System.EventArgs) Handles MyBase.Load
 
-        Dim m_strValue As String
+        Dim strValue As String
 
         CYSUtil.YSUtil_SetTheme(Me)
 
@@ -112,9 +112,9 @@ Friend Class frmYesNoPrompt
         m_DoNotPrompt = CBool(GetSetting(CYSUtil.YSUtil_GetAppTitle(), "RecurringEmail", "DoNotPrompt", "False"))
         chkApplyChangeToAllFutureEmail.Checked = m_DoNotPrompt
 
-        m_strValue = GetSetting(CYSUtil.YSUtil_GetAppTitle(), "RecurringEmail", "LateEmailSendOptions", "Always")
+        strValue = GetSetting(CYSUtil.YSUtil_GetAppTitle(), "RecurringEmail", "LateEmailSendOptions", "Always")
         ' A missing or unrecognised value falls through to Always.
-        If m_strValue = "Never" Then
+        If strValue = "Never" Then
             m_LateEmailSendOptions = RecurringEmailShared.GlobalShared.LateEmailSendOptions.Never
         Else
             m_LateEmailSendOptions = RecurringEmailShared.GlobalShared.LateEmailSendOptions.Always

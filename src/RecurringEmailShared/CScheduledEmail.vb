@@ -269,7 +269,7 @@ ErrorHandler:
         Dim res As MsgBoxResult
         Dim cont As Boolean
         Dim addedAtLeastOneFile As Boolean
-        Dim oFileList1 As CFileList
+        Dim folderFileList As CFileList
         Dim filesAddedAsAttachments As Collection(Of String)
         Dim theAccounts As Microsoft.Office.Interop.Outlook.Accounts
         Dim oAccount As Microsoft.Office.Interop.Outlook.Account
@@ -328,22 +328,22 @@ ErrorHandler:
 
         If Not m_sendThisFolder = "" Then
             attachments = newItem.Attachments
-            oFileList1 = New CFileList
-            oFileList1.FolderName = m_sendThisFolder
+            folderFileList = New CFileList
+            folderFileList.FolderName = m_sendThisFolder
             'Loop through all the files
-            For i = 0 To oFileList1.FileCount - 1
-                WriteToLog("SendEmail", "Adding attachment from folder: " & oFileList1.FileName(i))
+            For i = 0 To folderFileList.FileCount - 1
+                WriteToLog("SendEmail", "Adding attachment from folder: " & folderFileList.FileName(i))
                 ' Folder files are attached without an existence check, so a failed Add goes to
                 ' the error handler. The path is FolderName and FileName joined exactly as
                 ' CFileList returns them.
-                attachment = attachments.Add(oFileList1.FolderName & oFileList1.FileName(i))
+                attachment = attachments.Add(folderFileList.FolderName & folderFileList.FileName(i))
                 addedAtLeastOneFile = True
-                filesAddedAsAttachments.Add(oFileList1.FolderName & oFileList1.FileName(i))
+                filesAddedAsAttachments.Add(folderFileList.FolderName & folderFileList.FileName(i))
                 Call YSUtil_DestroyComObject(attachment)
                 attachment = Nothing
             Next
 
-            oFileList1 = Nothing
+            folderFileList = Nothing
 
             'Reset the object because we no longer need it
             attachments = Nothing

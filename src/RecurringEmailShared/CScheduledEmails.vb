@@ -260,8 +260,6 @@ wrapItUp:
       On Error GoTo wrapItUp
 
 
-      Dim returnValue As Boolean = False 'assume the worst
-
       Dim xmlFullPath As String
 
       Dim defaultXMLPath As String = YSUtil_GetAppDataFolder(False) & "ScheduledEmails.xml"
