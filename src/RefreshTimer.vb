@@ -201,9 +201,9 @@ RefreshSettings_Error:
         Dim nextAppt
 
         Dim displayMsg As String
-        Dim danger As Boolean
-        Dim FirstDate As Date
-        Dim NowDate As Date
+        Dim moreToProcess As Boolean
+        Dim pastCutoffDate As Date
+        Dim futureCutoffDate As Date
         Dim elapsedMinutes As Integer
         Dim success As Boolean
         Dim Response As Integer
@@ -226,26 +226,26 @@ RefreshSettings_Error:
         If nextAppt Is Nothing = False Then
 
             'loop through all emails that need to be sent now
-            danger = True
+            moreToProcess = True
             ' Reset per run, so an apply-to-all answer only covers late entries found in this run.
             m_applyToAll = False
             ' Each pass either appends a Sent or Cancelled status to the entry and saves it, or
             ' ends the loop. Otherwise the entry would be unchanged for the next
             ' GetNextAppointment call.
-            While danger
+            While moreToProcess
                 'mark that we've processed this appointment and make
                 '  sure it is eliminated on subsequent retries
-                FirstDate = DateAdd(DateInterval.Minute, 0 - 10, Now)
-                NowDate = DateAdd(DateInterval.Minute, 10, Now)
+                pastCutoffDate = DateAdd(DateInterval.Minute, -10, Now)
+                futureCutoffDate = DateAdd(DateInterval.Minute, 10, Now)
 
                 errorloc = 8
                 Call WriteToLog("RefreshTimer.ProcessSchedule", "Processing email with Subject: " & nextAppt.Subject)
-                Call WriteToLog("RefreshTimer.ProcessSchedule", "Past Cutoff Date: " & FirstDate)
-                Call WriteToLog("RefreshTimer.ProcessSchedule", "Future Cutoff Date: " & NowDate)
+                Call WriteToLog("RefreshTimer.ProcessSchedule", "Past Cutoff Date: " & pastCutoffDate)
+                Call WriteToLog("RefreshTimer.ProcessSchedule", "Future Cutoff Date: " & futureCutoffDate)
                 Call WriteToLog("RefreshTimer.ProcessSchedule", "Start Date: " & nextAppt.Start())
 
                 errorloc = 10
-                If nextAppt.Start() < FirstDate Then
+                If nextAppt.Start() < pastCutoffDate Then
 
                     errorloc = 12
                     ' Subjects over 50 characters are cut to 50 and followed by "..." to keep the
@@ -322,7 +322,7 @@ RefreshSettings_Error:
                 Else
 
                     'if this appointment is within about 10 minutes of current time, send it
-                    If nextAppt.Start() < NowDate Then
+                    If nextAppt.Start() < futureCutoffDate Then
                         Call WriteToLog("RefreshTimer.ProcessSchedule", "Preparing to send email with Subject: " & nextAppt.Subject())
 
                         errorloc = 20
@@ -350,7 +350,7 @@ RefreshSettings_Error:
 
                     Else
 
-                        danger = False
+                        moreToProcess = False
 
                     End If
 
@@ -358,7 +358,7 @@ RefreshSettings_Error:
 
                 errorloc = 32
                 If nextAppt Is Nothing Then
-                    danger = False
+                    moreToProcess = False
                 End If
 
                 ' Lets the UI handle pending messages between sends.

@@ -408,10 +408,9 @@ Err_Handler:
 
         Dim i As Integer
         Dim count As Integer
-        Dim Occurrence As Date
+        Dim latestValidTime As Date
         Dim retVal As String = "None"
         Dim body As String
-        Dim item As Integer
         Dim lastLineNumber As Integer = 2
 
         Dim olRecurringEmailCalendar As Outlook.MAPIFolder
@@ -435,7 +434,7 @@ Err_Handler:
         lastLineNumber = 6
         If (olRecurringItems IsNot Nothing) Then
             Dim olRecurPattern As Outlook.RecurrencePattern
-            Occurrence = DateAdd(DateInterval.Year, 1, Now)
+            latestValidTime = DateAdd(DateInterval.Year, 1, Now)
 
             ' Items that started more than 14 days ago are skipped.
             Dim earliestValidTime As Date = DateAdd(DateInterval.Day, -14, Now)
@@ -476,8 +475,6 @@ Err_Handler:
 
                 lastLineNumber = 16
                 For i = 1 To count
-                    item = i
-
                     On Error Resume Next
                     olAppt = .Item(i)
                     On Error GoTo Err_Handler
@@ -532,7 +529,7 @@ Err_Handler:
 
                         ' This one-year cutoff applies to every AppointmentItem, whether or not
                         ' its subject matched.
-                        If olAppt.Start > Occurrence Then
+                        If olAppt.Start > latestValidTime Then
                             Exit For
                         End If
                     End If
@@ -563,7 +560,7 @@ Err_Handler:
 
         Dim retval As Object = Nothing
         Dim i As Integer
-        Dim userActionTime As Date
+        Dim upperBound As Date
         Dim body As String
         Dim desc As String
         Dim lastLineNumber As Integer = 2
@@ -589,23 +586,23 @@ Err_Handler:
             If (olRecurringEmailCalendar IsNot Nothing) Then
                 lastLineNumber = 6
 
-                Dim olRecurringItemsRestricted As Outlook.Items
-                olRecurringItemsRestricted = olRecurringEmailCalendar.Items
+                Dim olRecurringItemsSorted As Outlook.Items
+                olRecurringItemsSorted = olRecurringEmailCalendar.Items
                 lastLineNumber = 8
 
-                olRecurringItemsRestricted.Sort("[Start]", False)
+                olRecurringItemsSorted.Sort("[Start]", False)
                 lastLineNumber = 10
-                olRecurringItemsRestricted.IncludeRecurrences = True
+                olRecurringItemsSorted.IncludeRecurrences = True
                 lastLineNumber = 12
-                m_olRecurringItems = olRecurringItemsRestricted
+                m_olRecurringItems = olRecurringItemsSorted
                 lastLineNumber = 14
-                olRecurringItemsRestricted = Nothing
+                olRecurringItemsSorted = Nothing
             End If
             olRecurringEmailCalendar = Nothing
         End If
 
         If (m_olRecurringItems IsNot Nothing) Then
-            userActionTime = DateAdd(DateInterval.Year, 1, Now)
+            upperBound = DateAdd(DateInterval.Year, 1, Now)
             lowerBound = DateAdd(DateInterval.Day, -14, Now)
 
             lastLineNumber = 16
@@ -670,7 +667,7 @@ ContinueLooping:
                         lastLineNumber = 28
                         ' Stops once items start more than a year past now, which limits how long
                         ' an expanded open-ended series is walked.
-                        If item.Start > userActionTime Then
+                        If item.Start > upperBound Then
                             lastLineNumber = 30
                             Exit For
                         End If
